@@ -133,7 +133,7 @@ Public Class AppSecurity
                 ' A zero-tick date writes an empty subfield. The reader then gives the module the
                 ' licence's own expiry.
                 If _LicensedModule.ExpiryDate.Ticks > 0 Then
-                    sb.Append(_LicensedModule.ExpiryDate & "^")
+                    sb.Append(_LicensedModule.ExpiryDate.ToString("dd/MM/yyyy", CultureInfo.InvariantCulture) & "^")
                 Else
                     sb.Append("^")
                 End If
