@@ -15,7 +15,6 @@ Public Class AppSecurity
     ''' </summary>
     Public Function GetServerUID() As String
         Try
-            Dim localGenFunction As New GenFunction
             Dim strCustomSignature As String
             strCustomSignature = "CPUID:" & GetCPUID() & "|" & "BIOSID:" & GetBiosID()
             Return GetHash(strCustomSignature)
@@ -268,8 +267,7 @@ Public Class AppSecurity
     End Function
 
     Public Function GetLicenseExpiryWarningMessage(ByVal NoofDays As Integer) As String
-        Dim _Message As String = "We find that your existing licenses expiring in " & NoofDays & " days. Please copy this screen and send to your superior and a copy to corporate office of Cylaza - Sorry for the inconvenience"
-        Return _Message
+        Return "We find that your existing licenses expiring in " & NoofDays & " days. Please copy this screen and send to your superior and a copy to corporate office of Cylaza - Sorry for the inconvenience"
     End Function
 
     Public Function GetLicenseAlert(ByVal ModuleCode As String, ByVal LicenseData As String, ByVal ServerUID As String) As LicenseAlertMessage
