@@ -51,7 +51,7 @@ Public Class AppSecurity
         Return GetIdentifier("Win32_BIOS", "Manufacturer") & GetIdentifier("Win32_BIOS", "SMBIOSBIOSVersion") & GetIdentifier("Win32_BIOS", "IdentificationCode") & GetIdentifier("Win32_BIOS", "SerialNumber") & GetIdentifier("Win32_BIOS", "ReleaseDate") & GetIdentifier("Win32_BIOS", "Version")
     End Function
 
-    Private Function GetIdentifier(ByVal wmiClass As String, ByVal wmiProperty As String) As Object
+    Private Function GetIdentifier(ByVal wmiClass As String, ByVal wmiProperty As String) As String
         'Return an identifier     
         Dim result As String = ""
         Dim mc As New Management.ManagementClass(wmiClass)
@@ -67,8 +67,8 @@ Public Class AppSecurity
 
                     Exit For
                 Catch ex As Exception
-                    Dim _genFunction As New GenFunction
-                    _genFunction.AddToLogFile("Security : GetIdentifier : Failed to Get HWIdentifier" & " " & wmiClass & "," & wmiProperty, "", "")
+                    Dim _GenFunction As New GenFunction
+                    _GenFunction.AddToLogFile("Security : GetIdentifier : Failed to Get HWIdentifier" & " " & wmiClass & "," & wmiProperty, "", "")
 
                 End Try
             End If
@@ -76,13 +76,13 @@ Public Class AppSecurity
         Return result
     End Function
 
-    Private Function GetHash(ByVal sString As String) As Object
+    Private Function GetHash(ByVal sString As String) As String
         'Hash the data 
         Dim oMD5Hasher As MD5 = New MD5CryptoServiceProvider
-        Dim EncryptText As New ASCIIEncoding
+        Dim oASCIIEncoding As New ASCIIEncoding
         ' ASCII turns any non-ASCII character into "?", so identifiers differing only in such
         ' characters hash the same.
-        Dim bytes As [Byte]() = EncryptText.GetBytes(sString)
+        Dim bytes As Byte() = oASCIIEncoding.GetBytes(sString)
         ' MD5 gives 16 bytes, so the UID is 32 hex digits in 8 groups of 4 joined by dashes: 39
         ' characters.
         Return ToHex(oMD5Hasher.ComputeHash(bytes))
@@ -96,7 +96,7 @@ Public Class AppSecurity
         Dim i As Integer = 0
         For Each b As Byte In ba
             i += 1
-            hexStr.Append([String].Format("{0:X2}", b))
+            hexStr.Append(String.Format("{0:X2}", b))
             ' Adds a dash after every second byte but not after the last. For example {&H0A, &HFF,
             ' &H01} gives "0AFF-01".
             If i Mod 2 = 0 And i < ba.Length Then hexStr.Append("-")
